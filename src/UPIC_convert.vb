@@ -4,9 +4,9 @@ Imports System.Math
 Imports System.Drawing
 
 ''' <summary>
-''' Turns an image into a dot-pattern BMP through two temporary files in the TEMP folder. Step one
-''' is a 24-bit copy, step two triples every pixel into a three-by-three cell, and step three adds a
-''' white margin and crop marks.
+''' Turns an image into a dot-pattern BMP through three temporary files in the TEMP folder. Step one
+''' is a 24-bit copy, step two triples every pixel into a three-by-three cell, step three adds a
+''' white margin and crop marks, and step four fits the page to the paper.
 ''' </summary>
 Public Class UPIC_convert
     ' BMPͥ
@@ -80,7 +80,7 @@ Public Class UPIC_convert
 
     ''' <summary>
     ''' Returns 0 on success and a negative code on failure. Any exception gives -10. A failed
-    ''' temp-file delete replaces the result with -13 or -14.
+    ''' temp-file delete replaces the result with -13, -14 or -15.
     ''' </summary>
     Function UPIC_conv(ByVal inputFile As String, ByVal outputFile As String, ByVal paper_wid As Integer, ByVal paper_hgt As Integer) As Integer
         UPIC_conv = -1
@@ -270,7 +270,10 @@ Public Class UPIC_convert
                 fs2.Close()
 
                 ' Convert UPIC 
-                UPIC_conv = convUPIC(FILEPATH_TEMP1, outputFile)
+                UPIC_conv = convUPIC(FILEPATH_TEMP1, FILEPATH_TEMP2)
+                If UPIC_conv = 0 Then
+                    UPIC_conv = convPrintOut(FILEPATH_TEMP2, outputFile, paper_wid, paper_hgt)
+                End If
 
             End If
         Catch ex As Exception
@@ -287,6 +290,11 @@ Public Class UPIC_convert
             Kill(FILEPATH_TEMP1)
         Catch ex As Exception
             UPIC_conv = -14
+        End Try
+        Try
+            Kill(FILEPATH_TEMP2)
+        Catch ex As Exception
+            UPIC_conv = -15
         End Try
 
     End Function
