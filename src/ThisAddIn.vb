@@ -192,8 +192,8 @@ Public NotInheritable Class ThisAddIn
 
     Private Sub addCommandBar()
 
-        ' Any exception here stops the setup at that step with no message; controls already added
-        ' stay.
+        ' Any exception here stops the setup at that step and shows its text; controls already
+        ' added stay.
         Try
 
 
@@ -214,6 +214,7 @@ Public NotInheritable Class ThisAddIn
             commandBar.Visible = True
 
         Catch ex As Exception
+            MessageBox.Show(ex.Message)
         End Try
 
     End Sub
@@ -240,11 +241,12 @@ Public NotInheritable Class ThisAddIn
             ' NullReferenceException, which the Catch below turns into "".
             objRegistryKey = Registry.LocalMachine.OpenSubKey(KeyStr)
             Setting = objRegistryKey.GetValue("InstallLocation").ToString
-            objRegistryKey.Close()
 
             retPath = Setting + "\"
 
         Catch ex As NullReferenceException
+        Finally
+            If objRegistryKey IsNot Nothing Then objRegistryKey.Close()
         End Try
 
 
@@ -306,6 +308,7 @@ Public NotInheritable Class ThisAddIn
             End If
 
         Catch ex As Exception
+            MessageBox.Show(ex.Message)
         End Try
 
     End Sub

@@ -182,7 +182,7 @@ Public Class UPIC_convert
                 ' Same rule as for the source: the pad bytes per output row equal the dot width
                 ' mod 4.
                 dwtBitCount = dstImgWidth Mod 4
-                dstImgSize = (dstImgWidth + dwtBitCount) * dstImgHeight
+                dstImgSize = (dstImgWidth * LEN_RGB + dwtBitCount) * dstImgHeight
                 ReadBuff(OFFSET_BMP_IHED_DSIZE) = (dstImgSize And &HFF&)
                 ReadBuff(&H23) = (dstImgSize And &HFF00) / 256
                 ReadBuff(&H24) = (dstImgSize And &HFF0000) / 65536
@@ -372,18 +372,20 @@ Public Class UPIC_convert
             ' ߐؐ̍ݒ
             gr.DrawImage(pBmp2, offsetX, offsetY, pBmp0.Width, pBmp0.Height)
             ' 
-            gr.DrawLine(New Pen(Color.Black, SIZE_PEN_PRINT_MARK), wid2 * POINT_PRINT - SIZE_PEN_PRINT_MARK, 0, wid2 * POINT_PRINT - SIZE_PEN_PRINT_MARK, hgt2 * LEN_PRINT_MARK)
-            gr.DrawLine(New Pen(Color.Black, SIZE_PEN_PRINT_MARK), 0, hgt2 * POINT_PRINT - SIZE_PEN_PRINT_MARK, wid2 * LEN_PRINT_MARK, hgt2 * POINT_PRINT - SIZE_PEN_PRINT_MARK)
-            gr.DrawLine(New Pen(Color.Black, SIZE_PEN_PRINT_MARK), wid2 * POINT_PRINT - SIZE_PEN_PRINT_MARK, hgt2 * 0.9F, wid2 * POINT_PRINT - SIZE_PEN_PRINT_MARK, hgt2)
-            gr.DrawLine(New Pen(Color.Black, SIZE_PEN_PRINT_MARK), 0, hgt2 * 0.95F, wid2 * LEN_PRINT_MARK, hgt2 * 0.95F)
-            gr.DrawLine(New Pen(Color.Black, SIZE_PEN_PRINT_MARK), wid2 * 0.95F, 0, wid2 * 0.95F, hgt2 * LEN_PRINT_MARK)
-            gr.DrawLine(New Pen(Color.Black, SIZE_PEN_PRINT_MARK), wid2 * 0.9F, hgt2 * POINT_PRINT - SIZE_PEN_PRINT_MARK, wid2, hgt2 * POINT_PRINT - SIZE_PEN_PRINT_MARK)
-            gr.DrawLine(New Pen(Color.Black, SIZE_PEN_PRINT_MARK), wid2 * 0.95F, hgt2 * 0.9F, wid2 * 0.95F, hgt2)
-            gr.DrawLine(New Pen(Color.Black, SIZE_PEN_PRINT_MARK), wid2 * 0.9F, hgt2 * 0.95F, wid2, hgt2 * 0.95F)
+            Dim pen As New Pen(Color.Black, SIZE_PEN_PRINT_MARK)
+            gr.DrawLine(pen, wid2 * POINT_PRINT - SIZE_PEN_PRINT_MARK, 0, wid2 * POINT_PRINT - SIZE_PEN_PRINT_MARK, hgt2 * LEN_PRINT_MARK)
+            gr.DrawLine(pen, 0, hgt2 * POINT_PRINT - SIZE_PEN_PRINT_MARK, wid2 * LEN_PRINT_MARK, hgt2 * POINT_PRINT - SIZE_PEN_PRINT_MARK)
+            gr.DrawLine(pen, wid2 * POINT_PRINT - SIZE_PEN_PRINT_MARK, hgt2 * 0.9F, wid2 * POINT_PRINT - SIZE_PEN_PRINT_MARK, hgt2)
+            gr.DrawLine(pen, 0, hgt2 * 0.95F, wid2 * LEN_PRINT_MARK, hgt2 * 0.95F)
+            gr.DrawLine(pen, wid2 * 0.95F, 0, wid2 * 0.95F, hgt2 * LEN_PRINT_MARK)
+            gr.DrawLine(pen, wid2 * 0.9F, hgt2 * POINT_PRINT - SIZE_PEN_PRINT_MARK, wid2, hgt2 * POINT_PRINT - SIZE_PEN_PRINT_MARK)
+            gr.DrawLine(pen, wid2 * 0.95F, hgt2 * 0.9F, wid2 * 0.95F, hgt2)
+            gr.DrawLine(pen, wid2 * 0.9F, hgt2 * 0.95F, wid2, hgt2 * 0.95F)
             ' 
             pBmp1.Save(outputFile, System.Drawing.Imaging.ImageFormat.Bmp)
 
             ' 
+            pen.Dispose()
             gr.Dispose()
             pBmp1.Dispose()
             pBmp2.Dispose()
