@@ -43,11 +43,6 @@ Public NotInheritable Class ThisAddIn
     ''' before any ini lookup.
     ''' </summary>
     Dim FILEPATH_LANGAGE_SETTING As String = ".\"
-    ''' <summary>
-    ''' Built once from the starting ".\" value, so it stays ".\log.txt" even after addCommandBar
-    ''' replaces FILEPATH_LANGAGE_SETTING.
-    ''' </summary>
-    Private outputFilePath As String = FILEPATH_LANGAGE_SETTING + "log.txt" '出力ファイル
 
 #End Region
 
@@ -226,20 +221,17 @@ Public NotInheritable Class ThisAddIn
     Private Function getInstallPath() As String
         Dim retPath As String = ""
 
-        Dim KeyStr As String = ""
         Dim SubKeyStr As String = ""
         Dim Setting As String = ""
-        Dim objRegistryKey As RegistryKey
+        Dim objRegistryKey As RegistryKey = Nothing
 
         Try
             'ResistryからInstall Path取得
             '32Bit OS 以降の場合
             SubKeyStr = "Software\PLUS\UpicNotepadOffice\"
-
-            KeyStr = SubKeyStr
             ' OpenSubKey gives Nothing for a missing key; the next line then raises
             ' NullReferenceException, which the Catch below turns into "".
-            objRegistryKey = Registry.LocalMachine.OpenSubKey(KeyStr)
+            objRegistryKey = Registry.LocalMachine.OpenSubKey(SubKeyStr)
             Setting = objRegistryKey.GetValue("InstallLocation").ToString
 
             retPath = Setting + "\"

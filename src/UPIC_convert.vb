@@ -86,12 +86,9 @@ Public Class UPIC_convert
         UPIC_conv = -1
 
         Try
-            Dim top_data As Integer = 0
             Dim red As Long = 0, green As Long = 0, blue As Long = 0
             Dim cyan As Long = 0, magenta As Long = 0, yorrow As Long = 0
-            Dim Key As Long = 0
-            Dim cnt_c As Long = 0, cnt_m As Long = 0, cnt_y As Long = 0
-            Dim iLoop1 As Integer, iLoop2 As Integer, iLoop3 As Integer
+            Dim iLoop1 As Integer
 
             ' Eleven slots. Indexes 0 to 8 hold the colour code of each dot in the cell, and index
             ' 9 holds the tint depth that CMYtoMatrix computes for every pixel.
@@ -115,10 +112,6 @@ Public Class UPIC_convert
 
             If UPIC_conv = 0 Then
 
-                Dim pBmp0 As Image, pBmp1 As Image, pBmp2 As Bitmap
-                Dim gr As Graphics
-                Dim wid1 As Integer, hgt1 As Integer, wid2 As Integer, hgt2 As Integer
-                Dim SizeExt As Single = SIZE_PRINT_EXT
                 Dim read As Integer
                 Dim bufBmp(16) As Byte
 
@@ -346,7 +339,6 @@ Public Class UPIC_convert
             Dim pBmp0 As Image, pBmp1 As Bitmap, pBmp2 As Bitmap
             Dim gr As Graphics
             Dim wid1 As Integer, hgt1 As Integer, wid2 As Integer, hgt2 As Integer
-            Const SizeExt As Single = SIZE_PRINT_EXT
 
             ' Load
             pBmp0 = Image.FromFile(inputFile)
@@ -409,7 +401,7 @@ Public Class UPIC_convert
         Try
             Dim pBmp0 As Image, pBmp1 As Bitmap, pBmp2 As Bitmap
             Dim gr As Graphics
-            Dim wid1 As Integer, hgt1 As Integer, wid2 As Integer, hgt2 As Integer, dx As Integer, dy As Integer
+            Dim wid1 As Integer, hgt1 As Integer, dx As Integer, dy As Integer
             Dim per As Integer, ratio_per As Single = 1.0
 
             ' BMP̃[h 
