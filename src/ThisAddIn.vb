@@ -34,7 +34,7 @@ Public NotInheritable Class ThisAddIn
 
 
 #Region "フィールド宣言"
-    Private Const FILENAME_LANGAGE_SETTING As String = "UpicNotepadOffice.ini"
+    Private Const FILENAME_LANGUAGE_SETTING As String = "UpicNotepadOffice.ini"
     Private WithEvents btnPrint As CommandBarButton
     Private commandBars As CommandBars
     Private commandBar As CommandBar
@@ -42,7 +42,7 @@ Public NotInheritable Class ThisAddIn
     ''' Starts relative to the current directory; addCommandBar overwrites it with the install path
     ''' before any ini lookup.
     ''' </summary>
-    Dim FILEPATH_LANGAGE_SETTING As String = ".\"
+    Dim FILEPATH_LANGUAGE_SETTING As String = ".\"
 
 #End Region
 
@@ -193,7 +193,7 @@ Public NotInheritable Class ThisAddIn
 
 
             'ツールバー表示
-            FILEPATH_LANGAGE_SETTING = getInstallPath()
+            FILEPATH_LANGUAGE_SETTING = getInstallPath()
 
             commandBars = Application.CommandBars
             ' The last argument marks the bar as temporary, so it is not kept between sessions.
@@ -201,7 +201,7 @@ Public NotInheritable Class ThisAddIn
             btnPrint = commandBar.Controls.Add(Microsoft.Office.Core.MsoControlType.msoControlButton)
             btnPrint.Tag = "btnPrint.Tag"
             ' Caption comes from [MENU_STRING] ID001, or "印刷" when the file or key is missing.
-            btnPrint.Caption = GetIni("MENU_STRING", "ID001", "印刷", FILEPATH_LANGAGE_SETTING + FILENAME_LANGAGE_SETTING) 'ini定義ID01から取得
+            btnPrint.Caption = GetIni("MENU_STRING", "ID001", "印刷", FILEPATH_LANGUAGE_SETTING + FILENAME_LANGUAGE_SETTING) 'ini定義ID01から取得
             btnPrint.Style = MsoButtonStyle.msoButtonIconAndCaption
             btnPrint.Picture = getImage()               'イメージセット
             ' Copies the caption, so it must come after the caption is resolved.
@@ -295,7 +295,7 @@ Public NotInheritable Class ThisAddIn
             If ((hr <> RET_OK) And (hr <> RET_NG_NoSelect)) Then
                 ' Only the built-in default text includes hr, e.g. "(エラーコード= -11)"; an ini string
                 ' replaces it whole.
-                message = GetIni("ERR_STRING", "ID001", "印刷処理でエラーが発生しました。" & vbCrLf & "(エラーコード= " & hr & ")", FILEPATH_LANGAGE_SETTING + FILENAME_LANGAGE_SETTING)
+                message = GetIni("ERR_STRING", "ID001", "印刷処理でエラーが発生しました。" & vbCrLf & "(エラーコード= " & hr & ")", FILEPATH_LANGUAGE_SETTING + FILENAME_LANGUAGE_SETTING)
                 MessageBox.Show(message)
             End If
 

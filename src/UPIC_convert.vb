@@ -22,7 +22,7 @@ Public Class UPIC_convert
     Private Const OFFSET_BMP_IHED_HSIZE As Integer = &HE
     Private Const OFFSET_BMP_IHED_WIDTH As Integer = &H12
     Private Const OFFSET_BMP_IHED_HEIGHT As Integer = &H16
-    Private Const OFFSET_BMP_IHED_PALNES As Integer = &H1A
+    Private Const OFFSET_BMP_IHED_PLANES As Integer = &H1A
     Private Const OFFSET_BMP_IHED_BITCOUNT As Integer = &H1C
     Private Const OFFSET_BMP_IHED_CMPKIND As Integer = &H1E
     Private Const OFFSET_BMP_IHED_DSIZE As Integer = &H22
@@ -45,7 +45,7 @@ Public Class UPIC_convert
     Private Const DIP As Double = 1
 
     Private Const LEN_RGB As Integer = 3
-    Private Const MAX_OUTOUT_DOT As Integer = 3
+    Private Const MAX_OUTPUT_DOT As Integer = 3
     Private Const MAX_MATRIX As Integer = 9
     '--------------------------------------------------------------------------------
     ' Paper size + PrintImage thing
@@ -103,7 +103,7 @@ Public Class UPIC_convert
             mat_cmy(7) = 0
             mat_cmy(8) = 0
             mat_cmy(9) = -2
-            Dim totalData As Integer = 0
+            Dim pixelInRow As Integer = 0
             Dim jLoop As Integer = 0
 
             ' Normalising to 24 bits first makes the fixed header offsets and the
@@ -115,20 +115,20 @@ Public Class UPIC_convert
                 Dim read As Integer
                 Dim bufBmp(16) As Byte
 
-                Dim bufHeader As Byte()
+                Dim bufRow As Byte()
                 Dim fs1 As System.IO.FileStream = New System.IO.FileStream(FILEPATH_TEMP0, System.IO.FileMode.Open, IO.FileAccess.Read)
                 Dim fs2 As System.IO.FileStream
                 Dim ReadBuff(LEN_BMP_HEADER) As Byte
                 Dim srcImgWidth As UInteger
                 Dim srcImgSize As UInteger
                 Dim srcImgHeight As UInteger
-                Dim srcBitCount As Integer, dwtBitCount As UInteger
+                Dim srcBitCount As Integer, dstPadding As UInteger
                 Dim dstImgSize As UInteger
                 Dim dstImgHeight As UInteger
                 Dim dstImgWidth As UInteger
                 Dim bmpBuff(,) As Byte
                 Dim cpCnt As Integer
-                Dim RiBake As Integer
+                Dim srcPadding As Integer
 
                 '-----------------------------------------------
                 ' 24bitBMPǤ¤ꥵ
@@ -143,7 +143,7 @@ Public Class UPIC_convert
                 ' A 24-bit row is padded to a multiple of 4 bytes, and that padding always equals
                 ' width mod 4. For example, width 5 gives a 15-byte row plus 1 pad byte, which
                 ' makes 16.
-                RiBake = srcImgWidth Mod 4
+                srcPadding = srcImgWidth Mod 4
                 srcImgHeight = ReadBuff(&H19)
                 srcImgHeight = srcImgHeight << 8 Or ReadBuff(&H18)
                 srcImgHeight = srcImgHeight << 8 Or ReadBuff(&H17)
@@ -174,8 +174,8 @@ Public Class UPIC_convert
 
                 ' Same rule as for the source: the pad bytes per output row equal the dot width
                 ' mod 4.
-                dwtBitCount = dstImgWidth Mod 4
-                dstImgSize = (dstImgWidth * LEN_RGB + dwtBitCount) * dstImgHeight
+                dstPadding = dstImgWidth Mod 4
+                dstImgSize = (dstImgWidth * LEN_RGB + dstPadding) * dstImgHeight
                 ReadBuff(OFFSET_BMP_IHED_DSIZE) = (dstImgSize And &HFF&)
                 ReadBuff(&H23) = (dstImgSize And &HFF00) / 256
                 ReadBuff(&H24) = (dstImgSize And &HFF0000) / 65536
@@ -194,46 +194,44 @@ Public Class UPIC_convert
                 '-----------------------------------------------
                 ' CMYKϊ
                 '-----------------------------------------------
-                ReDim bmpBuff(MAX_OUTOUT_DOT, (dstImgWidth * 4))
+                ReDim bmpBuff(MAX_OUTPUT_DOT, (dstImgWidth * 4))
                 ' bmpBuff collects the three dot rows of one source row, with 9 bytes per source
-                ' pixel in each row. bufHeader stages one of those rows plus its zero padding for
+                ' pixel in each row. bufRow stages one of those rows plus its zero padding for
                 ' writing.
-                ReDim bufHeader(dstImgWidth * 4)
+                ReDim bufRow(dstImgWidth * 4)
                 While (True)
                     ' Resets the tint slot before each pixel; CMYtoMatrix always writes 0 to 255
                     ' back into it.
                     mat_cmy(9) = -2
                     ' While pixels remain in the current row, read one 3-byte pixel. Otherwise
                     ' skip the row padding and set read to -1 to mark the end of the row.
-                    If (totalData < srcImgWidth) Then
+                    If (pixelInRow < srcImgWidth) Then
                         ' RGBŶݰ(Bitmap)
                         read = fs1.Read(bufBmp, 0, 3)
                     Else
                         ' CyanThingLOr
-                        If (RiBake <> 0) Then
+                        If (srcPadding <> 0) Then
                             ' twق
-                            read = fs1.Read(bufBmp, 0, RiBake)
+                            read = fs1.Read(bufBmp, 0, srcPadding)
                         End If
                         ' foΉޏ
                         read = -1
                     End If
 
                     If read > 0 Then
-                        ' A 24-bit BMP stores each pixel as blue, green, red, so red receives the
-                        ' blue byte and blue the red one. The call below passes them in R, G, B
-                        ' order.
-                        red = bufBmp(0)
+                        ' A 24-bit BMP stores each pixel as blue, green, red.
+                        blue = bufBmp(0)
                         green = bufBmp(1)
-                        blue = bufBmp(2)
-                        ' The byte passed as rgb_b is fixed at 255, so its yellow share is 0 and
-                        ' the cells hold only cyan and magenta dots.
-                        red = 255
+                        red = bufBmp(2)
+                        ' Blue is fixed at 255, so its yellow share is 0 and the cells hold only
+                        ' cyan and magenta dots.
+                        blue = 255
 
                         ' mWl(cyan, magenta, yorrow, mat_cmy, red, green, blue, Key)
-                        RGBtoCMY_Matrix(blue, green, red, cyan, magenta, yorrow, mat_cmy)
+                        RGBtoCMY_Matrix(red, green, blue, cyan, magenta, yorrow, mat_cmy)
                         ' }gbNX(cyan, magenta, yorrow, bmpBuff, MAX_MATRIX * totalData)
-                        MatrixToRGB(cyan, magenta, yorrow, mat_cmy, bmpBuff, MAX_MATRIX * totalData)
-                        totalData = totalData + 1
+                        MatrixToRGB(cyan, magenta, yorrow, mat_cmy, bmpBuff, MAX_MATRIX * pixelInRow)
+                        pixelInRow = pixelInRow + 1
                     Else
                         ' Read returned 0, meaning end of file, so stop. Only -1, the end-of-row
                         ' marker, goes on to flush the row.
@@ -242,19 +240,19 @@ Public Class UPIC_convert
                         End If
 
                         ' Bitmapf[^(increaseۗp̓܃fBOݒ)
-                        cpCnt = dstImgWidth * LEN_RGB + dwtBitCount
-                        For jLoop = 0 To MAX_OUTOUT_DOT - 1
+                        cpCnt = dstImgWidth * LEN_RGB + dstPadding
+                        For jLoop = 0 To MAX_OUTPUT_DOT - 1
                             For iLoop1 = 0 To cpCnt - 1
-                                If iLoop1 < (cpCnt - dwtBitCount) Then
-                                    bufHeader(iLoop1) = bmpBuff(jLoop, iLoop1)
+                                If iLoop1 < (cpCnt - dstPadding) Then
+                                    bufRow(iLoop1) = bmpBuff(jLoop, iLoop1)
                                 Else
-                                    bufHeader(iLoop1) = &H0
+                                    bufRow(iLoop1) = &H0
                                 End If
                             Next
-                            fs2.Write(bufHeader, 0, cpCnt)
+                            fs2.Write(bufRow, 0, cpCnt)
                         Next
                         ' Starts the next source row at dot offset 0.
-                        totalData = 0
+                        pixelInRow = 0
                     End If
                 End While
 
