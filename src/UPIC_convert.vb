@@ -83,7 +83,7 @@ Public Class UPIC_convert
     ''' temp-file delete replaces the result with -13, -14 or -15.
     ''' </summary>
     Function UPIC_conv(ByVal inputFile As String, ByVal outputFile As String, ByVal paper_wid As Integer, ByVal paper_hgt As Integer) As Integer
-        UPIC_conv = -1
+        UPIC_conv = RET_NG
 
         Try
             Dim red As Long = 0, green As Long = 0, blue As Long = 0
@@ -110,7 +110,7 @@ Public Class UPIC_convert
             ' 3-bytes-per-pixel reads below hold for any input format.
             UPIC_conv = convBitmap24(inputFile, FILEPATH_TEMP0)
 
-            If UPIC_conv = 0 Then
+            If UPIC_conv = RET_OK Then
 
                 Dim read As Integer
                 Dim bufBmp(16) As Byte
@@ -158,7 +158,7 @@ Public Class UPIC_convert
                 fs2 = New System.IO.FileStream(FILEPATH_TEMP1, System.IO.FileMode.Create, IO.FileAccess.Write)
                 ' Each source pixel becomes three dots across and three rows down, so both
                 ' dimensions triple in the header copied to the output.
-                dstImgWidth = srcImgWidth * 3
+                dstImgWidth = srcImgWidth * MAX_OUTPUT_DOT
                 ' Every masked value is an exact multiple of its divisor, so the floating division
                 ' and the Byte conversion lose nothing.
                 ReadBuff(OFFSET_BMP_IHED_WIDTH) = (dstImgWidth And &HFF)
@@ -166,7 +166,7 @@ Public Class UPIC_convert
                 ReadBuff(&H14) = (dstImgWidth And &HFF0000) / 65536
                 ReadBuff(&H15) = (dstImgWidth And &HFF000000) / &H1000000
 
-                dstImgHeight = srcImgHeight * 3
+                dstImgHeight = srcImgHeight * MAX_OUTPUT_DOT
                 ReadBuff(OFFSET_BMP_IHED_HEIGHT) = (dstImgHeight And &HFF&)
                 ReadBuff(&H17) = (dstImgHeight And &HFF00) / 256
                 ReadBuff(&H18) = (dstImgHeight And &HFF0000) / 65536
@@ -207,7 +207,7 @@ Public Class UPIC_convert
                     ' skip the row padding and set read to -1 to mark the end of the row.
                     If (pixelInRow < srcImgWidth) Then
                         ' RGBŶݰ(Bitmap)
-                        read = fs1.Read(bufBmp, 0, 3)
+                        read = fs1.Read(bufBmp, 0, LEN_RGB)
                     Else
                         ' CyanThingLOr
                         If (srcPadding <> 0) Then
@@ -262,30 +262,30 @@ Public Class UPIC_convert
 
                 ' Convert UPIC 
                 UPIC_conv = convUPIC(FILEPATH_TEMP1, FILEPATH_TEMP2)
-                If UPIC_conv = 0 Then
+                If UPIC_conv = RET_OK Then
                     UPIC_conv = convPrintOut(FILEPATH_TEMP2, outputFile, paper_wid, paper_hgt)
                 End If
 
             End If
         Catch ex As Exception
-            UPIC_conv = -10
+            UPIC_conv = RET_NG_UPIC_conv
         End Try
 
         ' temp
         Try
             Kill(FILEPATH_TEMP0)
         Catch ex As Exception
-            UPIC_conv = -13
+            UPIC_conv = RET_NG_deleteTEMP0
         End Try
         Try
             Kill(FILEPATH_TEMP1)
         Catch ex As Exception
-            UPIC_conv = -14
+            UPIC_conv = RET_NG_deleteTEMP1
         End Try
         Try
             Kill(FILEPATH_TEMP2)
         Catch ex As Exception
-            UPIC_conv = -15
+            UPIC_conv = RET_NG_deleteTEMP2
         End Try
 
     End Function
@@ -298,7 +298,7 @@ Public Class UPIC_convert
     '--------------------------------------------------------------------------------
     Private Function convBitmap24(ByVal inputFile As String, ByVal outputFile As String) As Integer
         ' Returns 0, or -12 if the image cannot be loaded, redrawn or saved.
-        convBitmap24 = 0
+        convBitmap24 = RET_OK
         Try
             Dim pBmp0 As Image, pBmp1 As Bitmap, pBmp2 As Bitmap
             Dim gr As Graphics
@@ -332,7 +332,7 @@ Public Class UPIC_convert
     '--------------------------------------------------------------------------------
     Private Function convUPIC(ByVal inputFile As String, ByVal outputFile As String) As Integer
         ' Returns 0, or -11 on failure.
-        convUPIC = 0
+        convUPIC = RET_OK
         Try
             Dim pBmp0 As Image, pBmp1 As Bitmap, pBmp2 As Bitmap
             Dim gr As Graphics
@@ -381,7 +381,7 @@ Public Class UPIC_convert
             pBmp2.Dispose()
             pBmp0.Dispose()
         Catch ex As Exception
-            convUPIC = -11
+            convUPIC = RET_NG_convUPIC
         End Try
     End Function
 
@@ -395,7 +395,7 @@ Public Class UPIC_convert
     '--------------------------------------------------------------------------------
     Private Function convPrintOut(ByVal inputFile As String, ByVal outputFile As String, ByVal paper_wid As Integer, ByVal paper_hgt As Integer) As Integer
         ' Returns 0, or -12 on failure. Images that already fit are never enlarged.
-        convPrintOut = 0
+        convPrintOut = RET_OK
         Try
             Dim pBmp0 As Image, pBmp1 As Bitmap, pBmp2 As Bitmap
             Dim gr As Graphics
@@ -449,7 +449,7 @@ Public Class UPIC_convert
             pBmp2.Dispose()
             pBmp0.Dispose()
         Catch ex As Exception
-            convPrintOut = -12
+            convPrintOut = RET_NG_convPrintOut
         End Try
     End Function
 
@@ -683,7 +683,7 @@ Public Class UPIC_convert
         Dim index As Integer
         ' The fill order from MatrixIndex is cells 0, 5, 7, 1, 3, 8, 2, 4, 6. Each run of three
         ' covers every row and column of the cell once.
-        For loop_icnt = 0 To 8
+        For loop_icnt = 0 To MAX_MATRIX - 1
             index = MatrixIndex(loop_icnt + 1)
             If (index < 0) Then
                 Continue For
