@@ -465,10 +465,9 @@ Public Class UPIC_convert
     '--------------------------------------------------------------------------------
     Private Sub RGBtoCMY_Matrix(ByVal rgb_r As Long, ByVal rgb_g As Long, ByVal rgb_b As Long, ByRef cmy_c As Long, ByRef cmy_m As Long, ByRef cmy_y As Long, ByRef mat As Integer())
         Dim cc As Long = 0
-        Dim mm As Long
+        Dim mm As Long = 0
         Dim yy As Long = 0
         Dim kk As Long = 0
-        mm = 0
         RGBtoCMYK(rgb_r, rgb_g, rgb_b, cc, mm, yy, kk)
         ' Plain CMY is each channel subtracted from 255. Only these values reach the caller and
         ' the matrix.
@@ -479,12 +478,9 @@ Public Class UPIC_convert
     'RGB}gbNX
     Public Sub CmyMatrixToRGB(ByVal cmy_c As Long, ByVal cmy_m As Long, ByVal cmy_y As Long, ByVal mat As Integer(), ByRef output As Byte(,), ByVal topData As Integer)
         Dim r_icnt As Integer
-        Dim c_icnt As Integer,
-        mat_val(2, 2) As Integer
-        Dim rr As Long, gg As Long
-        Dim bb As Long = 0
-        gg = 0
-        rr = 0
+        Dim c_icnt As Integer
+        Dim mat_val(2, 2) As Integer
+        Dim rr As Long = 0, gg As Long = 0, bb As Long = 0
 
         ' Matrix t@Cɂ
         mat_val(0, 0) = mat(6)
@@ -530,12 +526,9 @@ Public Class UPIC_convert
     ''' </summary>
     Public Sub MatrixToRGB(ByVal cmy_c As Long, ByVal cmy_m As Long, ByVal cmy_y As Long, ByVal mat As Integer(), ByRef output As Byte(,), ByVal topData As Integer)
         Dim r_icnt As Integer
-        Dim c_icnt As Integer,
-        mat_val(2, 2) As Integer
-        Dim rr As Long, gg As Long
-        Dim bb As Long = 0
-        gg = 0
-        rr = 0
+        Dim c_icnt As Integer
+        Dim mat_val(2, 2) As Integer
+        Dim rr As Long = 0, gg As Long = 0, bb As Long = 0
 
         ' Matrix t@Cɂ
         mat_val(0, 0) = mat(6)
