@@ -90,7 +90,7 @@ Public Class UPIC_convert
             Dim cyan As Long = 0, magenta As Long = 0, yorrow As Long = 0
             Dim iLoop1 As Integer
 
-            ' Eleven slots. Indexes 0 to 8 hold the colour code of each dot in the cell, and index
+            ' Ten slots. Indexes 0 to 8 hold the colour code of each dot in the cell, and index
             ' 9 holds the tint depth that CMYtoMatrix computes for every pixel.
             Dim mat_cmy(MAX_MATRIX) As Integer
             mat_cmy(0) = 0
