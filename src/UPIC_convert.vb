@@ -626,14 +626,6 @@ Public Class UPIC_convert
         Dim cnt_c As Integer = 0
         Dim cnt_m As Integer = 0
         Dim cnt_y As Integer = 0
-        Dim tmpx As Single = 0
-        Dim tmpy As Single = 0
-        Dim tmpz As Single = 0
-        Dim set_mat As Integer = 0
-        Dim mat_c As Integer = 0
-        Dim mat_m As Integer = 0
-        Dim mat_y As Integer = 0
-        Dim branch As Integer = 0
         '----------------------------------------
         ' COLOR_CMYƽ(100%)
         '----------------------------------------
