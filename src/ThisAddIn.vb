@@ -1,4 +1,3 @@
-Imports Microsoft.Office.Tools.Common
 Imports Microsoft.Office.Tools
 Imports Microsoft.Office.Core
 Imports System.Drawing
